@@ -485,6 +485,12 @@ Public Class Form1
                             p.CloseMainWindow()
                             p.WaitForExit()
                         Next
+                        Try
+                            CreateBackup()
+                            movefile()
+                        Catch ex As Exception
+                            RollBack()
+                        End Try
                         System.Diagnostics.Process.Start(System.Windows.Forms.Application.StartupPath & "\AppUp.exe")
                         End
                     End If
@@ -497,7 +503,10 @@ Public Class Form1
     End Sub
 
     Private Sub CloseAndRumApp()
-
+        If File.Exists(System.Windows.Forms.Application.StartupPath & "\WXBRL.exe") Then
+            System.Diagnostics.Process.Start(System.Windows.Forms.Application.StartupPath & "\WXBRL.exe")
+        End If
+        End
     End Sub
 
 
