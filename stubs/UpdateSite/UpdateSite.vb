@@ -1,6 +1,6 @@
 ' Stand-in for the update site updates.example, which can't be reached here: a small HTTP server that
 ' serves the files of a folder and is reached as the HTTP proxy (Settings\proxySetting.xml, http_proxy).
-' UpdateSite.exe FOLDER PORT serves FOLDER on 127.0.0.1:PORT until it is stopped.
+' UpdateSite.exe FOLDER PORT serves FOLDER on PORT until it is stopped.
 Imports System.IO
 Imports System.Net
 Imports System.Threading
@@ -24,12 +24,7 @@ Public Module UpdateSite
 
     Private Sub Answer(ByVal listener As HttpListener, ByVal folder As String)
         Do While listener.IsListening
-            Dim context As HttpListenerContext
-            Try
-                context = listener.GetContext()
-            Catch ex As Exception
-                Exit Do
-            End Try
+            Dim context As HttpListenerContext = listener.GetContext()
             Dim filePath As String = Path.Combine(folder, Uri.UnescapeDataString(context.Request.Url.AbsolutePath).TrimStart("/"c))
             If File.Exists(filePath) Then
                 Dim data As Byte() = File.ReadAllBytes(filePath)
