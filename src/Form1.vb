@@ -13,6 +13,7 @@ Public Class Form1
     Private _oFile As FileStream
     Private _iTotalBytes As Int32
     Private _oWebClient As WebClient
+    Private _oError As Exception
     Private _DataBuffer(8191) As Byte
     Private recived As Boolean = True
     Dim glb_RevisionNo As Integer = 0
@@ -120,7 +121,15 @@ Public Class Form1
 
 
         Catch ex As Exception
+            _oError = ex
+            Try
+                _oStream.Close()
+                _oWebClient.Dispose()
+                _oFile.Close()
+            Catch exClose As Exception
 
+            End Try
+            recived = True
         End Try
 
 
@@ -251,7 +260,7 @@ Public Class Form1
 
         Catch ex As Exception
             MsgBox(ex.Message())
-            Return
+            Throw
         End Try
 
         Dim iFileSize As Long = myresponse.ContentLength
@@ -335,6 +344,7 @@ Public Class Form1
                 lblInfo.Text = "Downloading the List Of Updates..(WXBRL)"
                 recived = False
                 _iTotalBytes = 0
+                _oError = Nothing
 
                 downlodeClient()
                 boolclient = False
@@ -342,6 +352,7 @@ Public Class Form1
                 Do While recived = False
                     Application.DoEvents()
                 Loop
+                If _oError IsNot Nothing Then Throw _oError
 
                 List_status.Refresh()
                 For i = 0 To List_status.Items.Count - 1
@@ -368,6 +379,7 @@ Public Class Form1
             ProgressBar1.Minimum = 0
             ProgressBar1.Maximum = 0
             ProgressBar1.Visible = False
+            Throw
         End Try
         Me.Refresh()
 

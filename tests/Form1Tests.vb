@@ -107,6 +107,42 @@ Public Class Form1Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DownloadBrokenOffFailsWithoutCheckingTheRow()
+        LayOut(2, 0)
+        Revision(Place("WXBRLTemp\liveupdate.xml"), 2, 0)
+        IO.File.WriteAllText(Place("Settings\proxySetting.xml"), "<root><name>127.0.0.1</name><port>8091</port></root>")
+        ' A site whose connection breaks off after the first bytes of the package.
+        Dim broken As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 8091)
+        broken.Start()
+        broken.BeginAcceptTcpClient(Sub(ar)
+                                        Using client As Net.Sockets.TcpClient = broken.EndAcceptTcpClient(ar)
+                                            Dim stream As Net.Sockets.NetworkStream = client.GetStream()
+                                            stream.Read(New Byte(4095) {}, 0, 4096)
+                                            Dim head As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Transfer-Encoding: chunked" & vbCrLf & vbCrLf & "2" & vbCrLf & "PK" & vbCrLf)
+                                            stream.Write(head, 0, head.Length)
+                                        End Using
+                                    End Sub, Nothing)
+        Dim failed As Exception = Nothing
+        Dim checked As Boolean = True
+        ' On its own thread, so that a download that never ends fails the test.
+        Dim worker As New Threading.Thread(Sub()
+                                               Using form As New Form1()
+                                                   Dim handle As IntPtr = form.Handle
+                                                   Run(form, "compareXML")
+                                                   failed = Record.Exception(Sub() form.loadData())
+                                                   checked = form.List_status.Items(0).Checked
+                                               End Using
+                                           End Sub)
+        worker.IsBackground = True
+        worker.Start()
+        Dim ended As Boolean = worker.Join(60000)
+        broken.Stop()
+        Assert.True(ended)
+        Assert.NotNull(failed)
+        Assert.False(checked)
+    End Sub
+
     ' Lays out an installed WebControl.dll and a downloaded update whose package holds a new one.
     Private Shared Sub LayOutDownloadedUpdate()
         Revision(Place("Config\liveupdate.xml"), 1, 0)
