@@ -15,7 +15,7 @@ Public Class Form1
     Private _oWebClient As WebClient
     Private _oError As Exception
     Private _DataBuffer(8191) As Byte
-    Private recived As Boolean = True
+    Private received As Boolean = True
     Dim glb_RevisionNo As Integer = 0
     Dim glb_TokenNo As Integer = 0
     Dim RevisionS As Integer = 0
@@ -102,7 +102,7 @@ Public Class Form1
                 _oStream.Close()
                 _oFile.Close()
                 _oWebClient.Dispose()
-                recived = True
+                received = True
                 Exit Sub
 
             End If
@@ -129,7 +129,7 @@ Public Class Form1
             Catch exClose As Exception
 
             End Try
-            recived = True
+            received = True
         End Try
 
 
@@ -240,12 +240,12 @@ Public Class Form1
             _oWebClient.DownloadFile(sUrl, sFilePath)
         Catch ex As Exception
             MsgBox(ex.Message())
-            CloseAndRumApp()
+            CloseAndRunApp()
         End Try
 
     End Sub
 
-    Public Sub downlodeClient()
+    Public Sub downloadClient()
 
         Dim urltoDownload As String = DownLoadPath & "WXBRL.zip"
         Dim localFilename As String = DestiPath & "WXBRL.zip"
@@ -342,14 +342,14 @@ Public Class Form1
             If (boolclient <> False) Then
                 lblInfo.Refresh()
                 lblInfo.Text = "Downloading the List Of Updates..(WXBRL)"
-                recived = False
+                received = False
                 _iTotalBytes = 0
                 _oError = Nothing
 
-                downlodeClient()
+                downloadClient()
                 boolclient = False
 
-                Do While recived = False
+                Do While received = False
                     Application.DoEvents()
                 Loop
                 If _oError IsNot Nothing Then Throw _oError
@@ -370,7 +370,7 @@ Public Class Form1
 
             End If
         Catch ex As Exception
-            recived = True
+            received = True
             boolclient = False
 
 
@@ -476,7 +476,7 @@ Public Class Form1
         Try
             DownloadUpdatexml() ' download liveupdate.xml
         Catch ex As Exception
-            CloseAndRumApp()
+            CloseAndRunApp()
 
         End Try
 
@@ -510,11 +510,11 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-            CloseAndRumApp()
+            CloseAndRunApp()
         End Try
     End Sub
 
-    Private Sub CloseAndRumApp()
+    Private Sub CloseAndRunApp()
         If File.Exists(System.Windows.Forms.Application.StartupPath & "\WXBRL.exe") Then
             System.Diagnostics.Process.Start(System.Windows.Forms.Application.StartupPath & "\WXBRL.exe")
         End If
