@@ -49,8 +49,6 @@ Public Class Form1
 
     Public Sub getproxySetting(ByVal path As String, ByRef name As String, ByRef port As Integer)
         Dim strPath As String
-        Dim proxyPort As Integer = 8090
-        Dim proxyName As String
         strPath = path & "\Settings\proxySetting.xml"
 
         Try
@@ -89,7 +87,7 @@ Public Class Form1
 
         _oStream = _oWebClient.OpenRead(sUrl)
         _oFile = New FileStream(sFilePath, FileMode.Create)
-        _oStream.BeginRead(_DataBuffer, 0, 8192, New AsyncCallback(AddressOf AsynDownload), Nothing)
+        _oStream.BeginRead(_DataBuffer, 0, _DataBuffer.Length, New AsyncCallback(AddressOf AsynDownload), Nothing)
 
     End Sub
 
@@ -111,13 +109,9 @@ Public Class Form1
 
             _oFile.Write(_DataBuffer, 0, iRead)
 
-            Dim paramsBar(0) As Object
+            Me.Invoke(New BarInvoker(AddressOf DisplayBar), _iTotalBytes)
 
-            paramsBar(0) = _iTotalBytes
-
-            Me.Invoke(New BarInvoker(AddressOf DisplayBar), paramsBar)
-
-            _oStream.BeginRead(_DataBuffer, 0, 8192, New AsyncCallback(AddressOf AsynDownload), Nothing)
+            _oStream.BeginRead(_DataBuffer, 0, _DataBuffer.Length, New AsyncCallback(AddressOf AsynDownload), Nothing)
 
 
         Catch ex As Exception
@@ -160,7 +154,7 @@ Public Class Form1
         Dim zf As ZipEntry
         Dim oZipFile As ZipFile = New ZipFile(tempFile)
         For Each zf In oZipFile
-            Dim targetPath As String = GetEntryPath(InstallDir, zf.Name.ToString)
+            Dim targetPath As String = GetEntryPath(InstallDir, zf.Name)
             If targetPath Is Nothing Then Continue For
             oZipStream = oZipFile.GetInputStream(zf)
             oFileStream = File.Create(targetPath)
@@ -280,8 +274,7 @@ Public Class Form1
             result = MessageBox.Show("Are you sure , Application will not be updated?", "Web-e-XBRL", MessageBoxButtons.YesNo, MessageBoxIcon.Information)
             If result = DialogResult.Yes Then
                 If (System.IO.File.Exists(System.Windows.Forms.Application.StartupPath & "\WXBRLTemp\liveupdate.xml")) Then
-                    Dim strrLiveupdate As String = (System.Windows.Forms.Application.StartupPath & "\WXBRLTemp\liveupdate.xml")
-                    System.IO.File.Delete(strrLiveupdate)
+                    System.IO.File.Delete(System.Windows.Forms.Application.StartupPath & "\WXBRLTemp\liveupdate.xml")
                 End If
                 End
             Else
@@ -325,7 +318,7 @@ Public Class Form1
 
         If (RevisionC < RevisionS) Or ((RevisionC = RevisionS) And (TokenC < TokenS)) Then
             boolclient = True
-            Dim lst As ListViewItem = List_status.Items.Add("WXBRL Update")
+            List_status.Items.Add("WXBRL Update")
 
             Me.Refresh()
             Application.DoEvents()
